@@ -1,5 +1,4 @@
 Imports VALSALOR.Tools.ProcessMonitoring.Configuration
-Imports CommandLine
 Imports VALSALOR.Tools.ProcessMonitoring.AbortConditionMonitoring
 Imports VALSALOR.Tools.ProcessMonitoring.ProcessLocation
 
@@ -35,13 +34,13 @@ Public Class Main
 
             ' With no arguments res stays False, and only the usage text is printed.
             If args.Length > 0 Then
-                Dim cpSet = New CommandlineParserSettings With
+                Dim cpSet = New ParserSettings With
                     {
                    .CaseSensitive = False,
                    .MutuallyExclusive = True
                     }
 
-                Dim ClParser As ICommandLineParser = New CommandLineParser(cpSet)
+                Dim ClParser As Parser = New Parser(cpSet)
 
                 res = ClParser.ParseArguments(args, clArgs)
             End If
