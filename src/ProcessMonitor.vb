@@ -121,7 +121,7 @@ Public Class ProcessMonitor
         Next
 
         result.EndType = MonitoringEndType.ProcessKilled
-        result.KillProcessResult = "ended " & String.Join(", ", ended)
+        result.KillProcessResult = String.Join(", ", ended)
         Return True
     End Function
 
@@ -129,7 +129,7 @@ Public Class ProcessMonitor
         Try
             Dim name = $"{process.Id}/{process.ProcessName}"
             process.Kill()
-            ended.Add(name)
+            ended.Add($"ended {name}")
         Catch ex As Exception
             ended.Add($"{process.Id} failed: {ex.Message}")
         End Try
