@@ -299,7 +299,7 @@ Public Class Main
         Console.WriteLine(line_p)
         If Not String.IsNullOrEmpty(clArgs.tailTextFile_log) Then
             If clArgs.tailTextFile_log.ToUpper.Contains("#tailTextFile#".ToUpper) Then
-                clArgs.tailTextFile_log = clArgs.tailTextFile_log.Replace("#tailTextFile#", tailTextFile_DPNE_p)
+                clArgs.tailTextFile_log = clArgs.tailTextFile_log.Replace("#tailTextFile#", tailTextFile_DPNE_p, StringComparison.OrdinalIgnoreCase)
             End If
             Try
                 System.IO.File.AppendAllLines(clArgs.tailTextFile_log, {line_p})
