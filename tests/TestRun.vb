@@ -24,11 +24,18 @@ Friend Module TestRun
     End Function
 
     ''' <summary>
-    ''' ended: no longer in /proc, or a zombie nobody reaps.
+    ''' ended within 2 s: no longer in /proc, or a zombie nobody reaps. A killed process takes a moment to end.
     ''' </summary>
     Function IsGone(processId As Integer) As Boolean
         Dim stat = $"/proc/{processId}/stat"
-        Return Not IO.File.Exists(stat) OrElse IO.File.ReadAllText(stat).Contains(") Z ")
+        Return Threading.SpinWait.SpinUntil(
+            Function()
+                Try
+                    Return IO.File.ReadAllText(stat).Contains(") Z ")
+                Catch ex As IO.IOException
+                    Return True
+                End Try
+            End Function, 2000)
     End Function
 
     Function NewFolder() As String
