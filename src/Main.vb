@@ -184,13 +184,13 @@ Public Class Main
             Case FileMonitoringEventKind.MonitoringStopped
                 Console.ForegroundColor = ConsoleColor.DarkCyan
                 WriteLineToConsoleAndLog($"Ended tail monitoring of {e.FilePath}", e.FilePath)
-                Dim entireTimeSpan As New TimeSpan(0, 0, 0)
+                Dim entireTimeSpan As TimeSpan = TimeSpan.Zero
                 If firstWriteTime <> DateTime.MinValue Then
                     entireTimeSpan = DateTime.Now - firstWriteTime
                 End If
                 ' When tailing stops, the range and gap are written as zero and only the entire
                 ' duration is meaningful.
-                DurationAndRangeToConsoleAndLog(0, 0, New TimeSpan(0, 0, 0), entireTimeSpan, e.FilePath)
+                DurationAndRangeToConsoleAndLog(0, 0, TimeSpan.Zero, entireTimeSpan, e.FilePath)
                 If Not String.IsNullOrEmpty(clArgs.tailTextFile_log) Then
                     WriteLineToConsoleAndLog($"Tail monitoring logfile: {clArgs.tailTextFile_log}", e.FilePath)
                 End If
@@ -250,7 +250,7 @@ Public Class Main
 
                             ' The entire duration is measured from the start of tailing to this
                             ' line.
-                            Dim entireTimeSpan As New TimeSpan(0, 0, 0)
+                            Dim entireTimeSpan As TimeSpan = TimeSpan.Zero
                             If firstWriteTime <> DateTime.MinValue Then
                                 entireTimeSpan = dateTimeNow - firstWriteTime
                             End If
