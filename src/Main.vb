@@ -203,7 +203,7 @@ Public Class Main
                     dateTimeNow = DateTime.Now
                     ' Rebuilding from the components drops ticks below one millisecond. Timestamps
                     ' and gaps are therefore whole milliseconds.
-                    dateTimeNow = New DateTime(dateTimeNow.Year, dateTimeNow.Month, dateTimeNow.Day, dateTimeNow.Hour, dateTimeNow.Minute, dateTimeNow.Second, Convert.ToInt32(Decimal.Round(dateTimeNow.Millisecond, 3)))
+                    dateTimeNow = New DateTime(dateTimeNow.Year, dateTimeNow.Month, dateTimeNow.Day, dateTimeNow.Hour, dateTimeNow.Minute, dateTimeNow.Second, dateTimeNow.Millisecond)
                     ' The first line has no previous time to compare with. A threshold of -1
                     ' switches the duration lines off.
                     If lastWriteTime > DateTime.MinValue _
