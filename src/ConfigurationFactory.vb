@@ -9,7 +9,7 @@ Public Class ConfigurationFactory
     ''' <summary>
     ''' builds a configuration object from given process monitor commandline arguments.
     ''' </summary>
-    Public Shared Function BuildConfiguration(ByVal clArgs As VALSALOR.Tools.ProcessMonitoring.CommandlineArguments) As MonitoringSettings
+    Public Shared Function BuildConfiguration(ByVal clArgs As CommandlineArguments) As MonitoringSettings
         Dim Configuration = New MonitoringSettings()
 
         With Configuration.ProcessSpecification
